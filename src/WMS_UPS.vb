@@ -409,7 +409,7 @@ Public Class WMS_UPS
 
             tlabel = tlabel + "</PWLabel>"
 
-            soapString = soapString + tlabel
+            soapString = soapString + "<ECSReports>" + tlabel
 
             soapString = soapString + "<WalmartPackingSlipReport>"
             soapString = soapString + "<WalmartPACKINGSLIP>"
