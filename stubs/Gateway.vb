@@ -29,16 +29,7 @@ Public Class Gateway
     End Sub
 
     Public Sub Start(port As Integer)
-        Dim listener As New TcpListener(IPAddress.Loopback, port)
-        listener.Start()
-        Dim acceptor As New Thread(Sub()
-                                       Do
-                                           Dim client = listener.AcceptTcpClient()
-                                           Dim worker As New Thread(Sub() Serve(client)) With {.IsBackground = True}
-                                           worker.Start()
-                                       Loop
-                                   End Sub) With {.IsBackground = True}
-        acceptor.Start()
+        Listen(port, AddressOf Serve)
     End Sub
 
     ' One request a connection; a CONNECT tunnel carries one TLS connection with one request in it.

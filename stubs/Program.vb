@@ -19,4 +19,18 @@ Module Program
         Console.WriteLine("stand-ins ready")
         Thread.Sleep(Timeout.Infinite)
     End Sub
+
+    ''' <summary>Accepts connections on 127.0.0.1:port and serves each on a thread of its own.</summary>
+    Sub Listen(port As Integer, serve As Action(Of TcpClient))
+        Dim listener As New TcpListener(IPAddress.Loopback, port)
+        listener.Start()
+        Dim acceptor As New Thread(Sub()
+                                       Do
+                                           Dim client = listener.AcceptTcpClient()
+                                           Dim worker As New Thread(Sub() serve(client)) With {.IsBackground = True}
+                                           worker.Start()
+                                       Loop
+                                   End Sub) With {.IsBackground = True}
+        acceptor.Start()
+    End Sub
 End Module

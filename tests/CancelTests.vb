@@ -1,6 +1,3 @@
-Imports System.IO
-Imports System.Xml
-
 Public Class CancelTests
     Private Shared Sub Cancel(batchNo As String, isSupplier As String)
         Dim job As New BatchCancel With {.connectionstring = ConnectionString}
