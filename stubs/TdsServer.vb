@@ -61,7 +61,7 @@ Public Class TdsServer
                     Select Case type
                         Case &H12 : Send(stream, New Byte() {0, 0, 11, 0, 6, 1, 0, 17, 0, 1, &HFF, &H10, 0, 3, &HE8, 0, 0, 2})
                         Case &H10 : Send(stream, LoginReply())
-                        Case &H1 : Send(stream, Execute(cn, Encoding.Unicode.GetString(message, BitConverter.ToInt32(message, 0), message.Length - BitConverter.ToInt32(message, 0)), {}, &HFD))
+                        Case &H1 : Send(stream, Execute(cn, Encoding.Unicode.GetString(message.AsSpan(BitConverter.ToInt32(message, 0))), {}, &HFD))
                         Case &H3 : Send(stream, RunRpc(cn, message))
                     End Select
                 Loop
