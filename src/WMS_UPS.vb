@@ -6,8 +6,8 @@ Imports System.Xml
 
 ''' <summary>
 ''' Holds the inputs that the two shipment routines read: the batch row d, plant, account, service,
-''' connection string and gateway URL. The caller sets these before calling either routine. Both
-''' routines catch every exception, so a failure shows only as a missing database change.
+''' connection string and gateway URL. The caller sets these before calling either routine. A failed
+''' shipment is logged and thrown to the caller; a failed void is logged.
 ''' </summary>
 Public Class WMS_UPS
     Private upsProcessor As New UPS_Process()
@@ -634,9 +634,9 @@ Public Class WMS_UPS
             request.ContentType = "text/xml"
 
             Dim rs As Stream = request.GetRequestStream()
-            ' Encoding.Default is the system ANSI code page, so non-ASCII characters in addresses
-            ' or names are encoded with that code page.
-            Dim vBd As Byte() = System.Text.Encoding.Default.GetBytes(soapString)
+            ' The body is sent as UTF-8, so non-ASCII characters in addresses or names reach the
+            ' gateway as they are.
+            Dim vBd As Byte() = System.Text.Encoding.UTF8.GetBytes(soapString)
             rs.Write(vBd, 0, vBd.Length)
             ' The body must be fully written and the stream closed before GetResponse is called.
             rs.Close()
@@ -656,6 +656,8 @@ Public Class WMS_UPS
                 ' otherwise. responseEncoding is not used.
                 Dim reader As New System.IO.StreamReader(s)
                 Dim content As String = reader.ReadToEnd()
+                reader.Close()
+                HttpWResp.Close()
                 Dim doc As New XmlDocument()
                 ' A body that is not well-formed XML throws here, and nothing is written to the
                 ' database.
@@ -696,30 +698,31 @@ Public Class WMS_UPS
 
                 ' The update still runs when tracking_no or cost is empty, so a failed shipment
                 ' stores an empty tracking number and the error text as status. It matches on
-                ' batchno alone, so every row with that batch number receives the same three
-                ' values.
+                ' batchno and ID, so only this row receives the three values.
                 Using cn As New SqlConnection(connectionstring)
                     Try
-                        Dim sqlstr As String = "update XCARRIER_BATCH_SHIPMENTS set Tracking_No =@TrackingNo,Freight=@Freight , status=@Status  where batchno=@BatchNo  "
+                        Dim sqlstr As String = "update XCARRIER_BATCH_SHIPMENTS set Tracking_No =@TrackingNo,Freight=@Freight , status=@Status  where batchno=@BatchNo and ID=@ID  "
 
                         Dim cmd As New SqlCommand(sqlstr, cn)
                         cmd.Parameters.AddWithValue("@TrackingNo", tracking_no)
                         cmd.Parameters.AddWithValue("@Freight", cost)
                         cmd.Parameters.AddWithValue("@Status", status)
                         cmd.Parameters.AddWithValue("@BatchNo", d("batchno").ToString())
+                        cmd.Parameters.AddWithValue("@ID", d("ID").ToString())
                         cn.Open()
 
                         cmd.ExecuteNonQuery()
                         cn.Close()
                     Catch ex As Exception
-
+                        Throw
                     End Try
                 End Using
 
             End If
 
         Catch ex As Exception
-
+            UPS_Process.AddQuery(ex.Message.ToString)
+            Throw
         End Try
     End Sub
     ''' <summary>
