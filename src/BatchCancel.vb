@@ -50,7 +50,7 @@ Public Class BatchCancel
 
             UPS_Process.AddQuery("query to fetch db details for voising = " & sqlQuery)
 
-            If dsSQL.Tables(0).Rows.Count > 0 Then
+            If dsSQL.Tables.Count > 0 AndAlso dsSQL.Tables(0).Rows.Count > 0 Then
 
                 ' Each column has its own Try, so a NULL column leaves only that field unset and
                 ' the rest still load.
@@ -121,7 +121,7 @@ Public Class BatchCancel
 
             UPS_Process.AddQuery("it executed the stored proceduew")
 
-            Dim ShipDate As String = dsSQL.Tables(0).Rows(0).Item("SHIPDATE")
+            Dim ShipDate As String = If(dsSQL.Tables(0).Rows.Count > 0, dsSQL.Tables(0).Rows(0).Item("SHIPDATE"), "")
 
             Dim arr() As Threading.Thread
             ReDim Preserve arr(dsSQL.Tables(0).Rows.Count)
@@ -203,12 +203,14 @@ Public Class BatchCancel
                             ups_.voidShipment_SOAP()
                         End If
                     Catch ex As Exception
-
+                        UPS_Process.AddQuery(ex.Message.ToString)
                     End Try
                 Next
 
             End If
         Catch ex As Exception
+            UPS_Process.AddQuery(ex.Message.ToString)
+            Throw
         End Try
     End Sub
 End Class

@@ -6,8 +6,8 @@ Imports System.Xml
 
 ''' <summary>
 ''' Voids one FedEx shipment through the gateway at shippingurl. BatchCancel sets the fields and calls
-''' voidShipment_SOAP, which saves the batch row's status and the supplier shipment's cancellation as
-''' the UPS void does. FedEx sends back no carrier tokens to keep.
+''' voidShipment_SOAP, which saves the batch row's status and, once voided, the supplier shipment's
+''' cancellation as the UPS void does. FedEx sends back no carrier tokens to keep.
 ''' </summary>
 Public Class WMS_FEDEX
     Public d As DataRow
@@ -51,7 +51,7 @@ Public Class WMS_FEDEX
             request.Method = "POST"
             request.ContentType = "text/xml"
             Using rs As Stream = request.GetRequestStream()
-                Dim vBd As Byte() = System.Text.Encoding.Default.GetBytes(soapString)
+                Dim vBd As Byte() = System.Text.Encoding.UTF8.GetBytes(soapString)
                 rs.Write(vBd, 0, vBd.Length)
             End Using
             Dim content As String
@@ -80,6 +80,7 @@ Public Class WMS_FEDEX
                 cmd.Parameters.AddWithValue("@ID", d("ID").ToString())
                 cmd.Parameters.AddWithValue("@TrackingNo", If(TrackingNo, ""))
                 cmd.ExecuteNonQuery()
+                If status <> "Cancelled" AndAlso status <> "Voided" Then Return
                 cmd = New SqlCommand("UPDATE XCARRIER_SUPPLIER_SHIPMENTS SET SHIPMENT_STATUS='Cancelled',[STATUS_CODE]='CAN',ACTIVE_SHIPMENT=0,SHIP_CANCELLED_DATE=@CancelledOn,UPDATED_ON=@CancelledOn WHERE SHIPPING_NUM=@ShippingNum", cn)
                 cmd.Parameters.AddWithValue("@CancelledOn", DateTime.Now.ToString())
                 cmd.Parameters.AddWithValue("@ShippingNum", d("ECS_SHIPPINGNO").ToString())

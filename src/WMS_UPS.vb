@@ -791,7 +791,7 @@ Public Class WMS_UPS
             request.Method = "POST"
             request.ContentType = "text/xml"
             Dim rs As Stream = request.GetRequestStream()
-            Dim vBd As Byte() = System.Text.Encoding.Default.GetBytes(soapString)
+            Dim vBd As Byte() = System.Text.Encoding.UTF8.GetBytes(soapString)
             rs.Write(vBd, 0, vBd.Length)
             ' The request stream must be closed before GetResponse. Otherwise the body is not
             ' complete when the response is awaited.
@@ -846,12 +846,10 @@ Public Class WMS_UPS
                     End If
                 Catch ex As Exception
                 End Try
-                ' These two lookups sit outside any inner Try. If the response lacks a
-                ' RefreshToken or AccessToken element, the indexer returns Nothing and .InnerText
-                ' throws into the outer Catch. None of the three database updates below then run,
-                ' so neither the tokens nor any shipment status change.
-                ups_rest_refresh_token = doc.GetElementsByTagName("RefreshToken")(0).InnerText
-                ups_rest_access_token = doc.GetElementsByTagName("AccessToken")(0).InnerText
+                ' If the response lacks a RefreshToken or AccessToken element, the account's
+                ' current token is saved again, and the status updates below still run.
+                ups_rest_refresh_token = If(doc.GetElementsByTagName("RefreshToken")(0)?.InnerText, If(account.UPS_REST_REFRESH_TOKEN, ""))
+                ups_rest_access_token = If(doc.GetElementsByTagName("AccessToken")(0)?.InnerText, If(account.UPS_REST_ACCESS_TOKEN, ""))
                 Using cn As New SqlConnection(connectionstring)
                     Dim Query As String = ""
                     Try
@@ -904,10 +902,10 @@ Public Class WMS_UPS
                 Try
                     Using cn As New SqlConnection(connectionstring)
                         Dim sqlquery As String = ""
-                        ' This statement always writes 'Cancelled' and CAN, whatever the status
-                        ' variable holds. It runs whenever a 200 response parsed and both tokens
-                        ' were found, even if StatusMessage reported something other than a
-                        ' successful void.
+                        ' The supplier shipment is cancelled only when the carrier voided it
+                        ' (Voided) or holds no shipment to void (Cancelled); a failure message
+                        ' leaves it active.
+                        If status <> "Cancelled" AndAlso status <> "Voided" Then Return
                         sqlquery = "UPDATE XCARRIER_SUPPLIER_SHIPMENTS SET SHIPMENT_STATUS ='Cancelled',[STATUS_CODE]='CAN',ACTIVE_SHIPMENT=0,SHIP_CANCELLED_DATE='" & DateTime.Now & "', UPDATED_ON='" & DateTime.Now & "'  WHERE SHIPPING_NUM=@ShippingNum "
                         UPS_Process.AddQuery("status update quer 2= " & sqlquery)
                         cn.Open()
@@ -917,9 +915,11 @@ Public Class WMS_UPS
                         cn.Close()
                     End Using
                 Catch ex As Exception
+                    UPS_Process.AddQuery(ex.Message.ToString)
                 End Try
             End If
         Catch ex As Exception
+            UPS_Process.AddQuery(ex.Message.ToString)
         End Try
     End Sub
 End Class

@@ -1,6 +1,6 @@
 ' Stand-in for the shipping gateway web service, for the tests and the example: not the real service.
 ' It answers processRequest POSTs to /ECSAPI/service.asmx: a ship request gets a tracking number of
-' its own and a freight by its own rate rule, a void request voids what it issued. It also answers
+' its own and a freight by its own rate rule, a void request voids what it issued (and fails without an account number). It also answers
 ' CONNECT as an HTTPS proxy does, with a self-signed certificate made at start for one host name.
 Imports System.Globalization
 Imports System.Net.Security
@@ -82,6 +82,8 @@ Public Class Gateway
         End If
         Dim request = Find(doc.DocumentElement, "Request")
         If request Is Nothing Then Return {<Error>Unknown request.</Error>}
+        ' A void without an account number fails, and no refreshed tokens come back.
+        If Text(request, "AccountNumber") = "" Then Return {<StatusMessage>The account number is missing.</StatusMessage>}
         Dim voided As Boolean
         SyncLock issued
             voided = issued.Remove(Text(Find(request, "Package"), "TrackingNumber"))
