@@ -1,7 +1,8 @@
 ' Stand-in for the shipping gateway web service, for the tests and the example: not the real service.
 ' It answers processRequest POSTs to /ECSAPI/service.asmx: a ship request gets a tracking number of
-' its own and a freight by its own rate rule, a void request voids what it issued (and fails without an account number). It also answers
-' CONNECT as an HTTPS proxy does, with a self-signed certificate made at start for one host name.
+' its own and a freight by its own rate rule, a void request voids what it issued (and fails without
+' an account number). It also answers CONNECT as an HTTPS proxy does, with a self-signed certificate
+' made at start for one host name.
 Imports System.Globalization
 Imports System.Net.Security
 Imports System.Security.Cryptography
