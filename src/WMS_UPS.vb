@@ -34,26 +34,26 @@ Public Class WMS_UPS
     Dim objSaveShipment As New SaveShipment
     ''' <summary>
     ''' Combines a date given as M/D/YYYY with the current clock time into a sortable timestamp. The
-    ''' input must contain at least two slashes, or format(2) is out of range. For "3/7/2024" at
+    ''' input must contain at least two slashes, or dateParts(2) is out of range. For "3/7/2024" at
     ''' 9:05:02 the result is "2024-03-07T09:05:02".
     ''' </summary>
     Public Function getDate(sdate As String)
-        Dim format As String()
-        format = sdate.Split("/"c)
+        Dim dateParts As String()
+        dateParts = sdate.Split("/"c)
         '== FORMAT=>  MM/DD/YYYY
         Dim hour As String = Now.Hour
         Dim min As String = Now.Minute
-        Dim sec1 As String = Now.Second
+        Dim sec As String = Now.Second
         ' Val("07") is 7, but the length check stops a second zero being added. An empty part has
         ' length 0 and becomes "0".
-        If Val(format(0)) < 10 Then
-            If format(0).Length < 2 Then
-                format(0) = "0" & format(0)
+        If Val(dateParts(0)) < 10 Then
+            If dateParts(0).Length < 2 Then
+                dateParts(0) = "0" & dateParts(0)
             End If
         End If
-        If Val(format(1)) < 10 Then
-            If format(1).Length < 2 Then
-                format(1) = "0" & format(1)
+        If Val(dateParts(1)) < 10 Then
+            If dateParts(1).Length < 2 Then
+                dateParts(1) = "0" & dateParts(1)
             End If
         End If
         ' Now.Hour, Minute and Second are 0 to 59 at most, so one leading zero always gives two
@@ -64,10 +64,10 @@ Public Class WMS_UPS
         If Val(min) < 10 Then
             min = "0" & min
         End If
-        If Val(sec1) < 10 Then
-            sec1 = "0" & sec1
+        If Val(sec) < 10 Then
+            sec = "0" & sec
         End If
-        Return format(2) & "-" & format(0) & "-" & format(1) & "T" & hour & ":" & min & ":" & sec1
+        Return dateParts(2) & "-" & dateParts(0) & "-" & dateParts(1) & "T" & hour & ":" & min & ":" & sec
     End Function
 
     ''' <summary>
