@@ -148,12 +148,12 @@ Public Class BatchCancel
 
                         Dim servicedt As New DataSet
 
-                        Using ConnStr_ServiceCode As New SqlConnection(ConnStr)
+                        Using serviceLevelConnection As New SqlConnection(ConnStr)
                             ' If the lookup fails, servicedt has no table. Reading Tables(0) below
                             ' then throws, and the row's Catch skips that shipment.
                             Try
                                 sqlQuery = "select * from XCARRIER_SERVICELEVEL where PLANT_ID=@PLANT_ID  AND CARRIER=@CARRIER  AND SERVICE_LEVEL_NAME=@SERVICE_LEVEL_NAME"
-                                Dim serviceCmd As New SqlCommand(sqlQuery, ConnStr_ServiceCode)
+                                Dim serviceCmd As New SqlCommand(sqlQuery, serviceLevelConnection)
                                 serviceCmd.Parameters.AddWithValue("@PLANT_ID", v_PlantID)
                                 serviceCmd.Parameters.AddWithValue("@CARRIER", carriername)
                                 serviceCmd.Parameters.AddWithValue("@SERVICE_LEVEL_NAME", servicelevel)

@@ -51,8 +51,8 @@ Public Class WMS_FEDEX
             request.Method = "POST"
             request.ContentType = "text/xml"
             Using rs As Stream = request.GetRequestStream()
-                Dim vBd As Byte() = System.Text.Encoding.UTF8.GetBytes(soapString)
-                rs.Write(vBd, 0, vBd.Length)
+                Dim requestBody As Byte() = System.Text.Encoding.UTF8.GetBytes(soapString)
+                rs.Write(requestBody, 0, requestBody.Length)
             End Using
             Dim content As String
             Using HttpWResp As HttpWebResponse = request.GetResponse()

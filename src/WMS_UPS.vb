@@ -96,21 +96,21 @@ Public Class WMS_UPS
         Dim height As String = ""
         Try
 
-            Dim ssqld As String = "select * from XCARRIER_DIMENSION where [DIMENSION_ID]=@DimensionId"
-            Dim dsd As New DataSet
+            Dim dimensionQuery As String = "select * from XCARRIER_DIMENSION where [DIMENSION_ID]=@DimensionId"
+            Dim dimensionData As New DataSet
             Using cn As New SqlConnection(connectionstring)
-                Dim da As New SqlDataAdapter(ssqld, cn)
+                Dim da As New SqlDataAdapter(dimensionQuery, cn)
                 ' The dimension id comes from position 19 of the row, not from a named column. If
                 ' the query that fills d changes its column order, a different value is looked up.
                 da.SelectCommand.Parameters.AddWithValue("@DimensionId", d.ItemArray(19).ToString())
-                da.Fill(dsd)
-                If dsd.Tables(0).Rows.Count > 0 Then
+                da.Fill(dimensionData)
+                If dimensionData.Tables(0).Rows.Count > 0 Then
                     Try
                         ' A DBNull WEIGHT throws on conversion and is swallowed, leaving propwt at
                         ' "1.0". A numeric weight is shown with two decimals, so 2.5 becomes
                         ' "2.50".
-                        Dim sW As String = dsd.Tables(0).Rows(0).Item("WEIGHT")
-                        propwt = FormatNumber(sW, 2)
+                        Dim weight As String = dimensionData.Tables(0).Rows(0).Item("WEIGHT")
+                        propwt = FormatNumber(weight, 2)
                     Catch ex As Exception
 
                     End Try
@@ -118,9 +118,9 @@ Public Class WMS_UPS
                         ' If LENGTH is DBNull, the conversion throws before width and height are
                         ' read, and all three stay "". If only WIDTH or HEIGHT fails, len is
                         ' already set, and the dimension block later falls back to empty.
-                        len = dsd.Tables(0).Rows(0).Item("LENGTH")
-                        width = dsd.Tables(0).Rows(0).Item("WIDTH")
-                        height = dsd.Tables(0).Rows(0).Item("HEIGHT")
+                        len = dimensionData.Tables(0).Rows(0).Item("LENGTH")
+                        width = dimensionData.Tables(0).Rows(0).Item("WIDTH")
+                        height = dimensionData.Tables(0).Rows(0).Item("HEIGHT")
                     Catch ex As Exception
 
                     End Try
@@ -636,8 +636,8 @@ Public Class WMS_UPS
             Dim rs As Stream = request.GetRequestStream()
             ' The body is sent as UTF-8, so non-ASCII characters in addresses or names reach the
             ' gateway as they are.
-            Dim vBd As Byte() = System.Text.Encoding.UTF8.GetBytes(soapString)
-            rs.Write(vBd, 0, vBd.Length)
+            Dim requestBody As Byte() = System.Text.Encoding.UTF8.GetBytes(soapString)
+            rs.Write(requestBody, 0, requestBody.Length)
             ' The body must be fully written and the stream closed before GetResponse is called.
             rs.Close()
 
@@ -649,12 +649,11 @@ Public Class WMS_UPS
             ' Catch, which also saves nothing.
             If (HttpWResp.StatusCode = HttpStatusCode.OK) Then
 
-                ' This local s hides the public field s for the rest of the block.
-                Dim s As Stream = HttpWResp.GetResponseStream()
+                Dim responseStream As Stream = HttpWResp.GetResponseStream()
                 Dim responseEncoding As System.Text.Encoding = System.Text.Encoding.GetEncoding("utf-8")
                 ' No encoding is passed, so StreamReader reads UTF-8 unless a byte-order mark says
                 ' otherwise. responseEncoding is not used.
-                Dim reader As New System.IO.StreamReader(s)
+                Dim reader As New System.IO.StreamReader(responseStream)
                 Dim content As String = reader.ReadToEnd()
                 reader.Close()
                 HttpWResp.Close()
@@ -791,8 +790,8 @@ Public Class WMS_UPS
             request.Method = "POST"
             request.ContentType = "text/xml"
             Dim rs As Stream = request.GetRequestStream()
-            Dim vBd As Byte() = System.Text.Encoding.UTF8.GetBytes(soapString)
-            rs.Write(vBd, 0, vBd.Length)
+            Dim requestBody As Byte() = System.Text.Encoding.UTF8.GetBytes(soapString)
+            rs.Write(requestBody, 0, requestBody.Length)
             ' The request stream must be closed before GetResponse. Otherwise the body is not
             ' complete when the response is awaited.
             Try
@@ -804,9 +803,9 @@ Public Class WMS_UPS
             Dim HttpWResp As HttpWebResponse = Nothing
             HttpWResp = request.GetResponse()
             If (HttpWResp.StatusCode = HttpStatusCode.OK) Then
-                Dim s As Stream = HttpWResp.GetResponseStream()
+                Dim responseStream As Stream = HttpWResp.GetResponseStream()
                 Dim responseEncoding As System.Text.Encoding = System.Text.Encoding.GetEncoding("utf-8")
-                Dim reader As New System.IO.StreamReader(s)
+                Dim reader As New System.IO.StreamReader(responseStream)
                 Dim content As String = reader.ReadToEnd()
                 ' The content string has already been read to the end, so closing the response and
                 ' its stream here does not lose data.
@@ -816,8 +815,8 @@ Public Class WMS_UPS
                 Catch ex As Exception
                 End Try
                 Try
-                    s.Close()
-                    s.Dispose()
+                    responseStream.Close()
+                    responseStream.Dispose()
                 Catch ex As Exception
                 End Try
                 Try
@@ -834,12 +833,12 @@ Public Class WMS_UPS
                 Dim ups_rest_refresh_token As String = ""
                 Dim ups_rest_access_token As String = ""
                 Try
-                    Dim daspss As String = ""
-                    daspss = doc.GetElementsByTagName("StatusMessage")(0).InnerText
+                    Dim statusMessage As String = ""
+                    statusMessage = doc.GetElementsByTagName("StatusMessage")(0).InnerText
                     ' This is an exact, case-sensitive comparison. Only this message is turned
                     ' into Cancelled; any other message text is stored as the status unchanged. If
                     ' StatusMessage is missing, status stays "".
-                    If daspss = "No shipment found within the allowed void period" Then
+                    If statusMessage = "No shipment found within the allowed void period" Then
                         status = "Cancelled"
                     Else
                         status = doc.GetElementsByTagName("StatusMessage")(0).InnerText
