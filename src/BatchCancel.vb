@@ -45,7 +45,7 @@ Public Class BatchCancel
                 End Using
             Catch ex As Exception
                 ' A failed account query is only logged, and the run continues.
-                UPS_Process.AddQuery(ex.Message.ToString)
+                UPS_Process.AddQuery(ex.Message)
             End Try
 
             UPS_Process.AddQuery("query to fetch db details for voising = " & sqlQuery)
@@ -122,9 +122,6 @@ Public Class BatchCancel
             UPS_Process.AddQuery("it executed the stored proceduew")
 
             Dim ShipDate As String = If(dsSQL.Tables(0).Rows.Count > 0, dsSQL.Tables(0).Rows(0).Item("SHIPDATE"), "")
-
-            Dim arr() As Threading.Thread
-            ReDim Preserve arr(dsSQL.Tables(0).Rows.Count)
 
             If dsSQL.Tables(0).Rows.Count > 0 Then
 
@@ -203,13 +200,13 @@ Public Class BatchCancel
                             ups_.voidShipment_SOAP()
                         End If
                     Catch ex As Exception
-                        UPS_Process.AddQuery(ex.Message.ToString)
+                        UPS_Process.AddQuery(ex.Message)
                     End Try
                 Next
 
             End If
         Catch ex As Exception
-            UPS_Process.AddQuery(ex.Message.ToString)
+            UPS_Process.AddQuery(ex.Message)
             Throw
         End Try
     End Sub

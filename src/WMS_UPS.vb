@@ -650,9 +650,8 @@ Public Class WMS_UPS
             If (HttpWResp.StatusCode = HttpStatusCode.OK) Then
 
                 Dim responseStream As Stream = HttpWResp.GetResponseStream()
-                Dim responseEncoding As System.Text.Encoding = System.Text.Encoding.GetEncoding("utf-8")
                 ' No encoding is passed, so StreamReader reads UTF-8 unless a byte-order mark says
-                ' otherwise. responseEncoding is not used.
+                ' otherwise.
                 Dim reader As New System.IO.StreamReader(responseStream)
                 Dim content As String = reader.ReadToEnd()
                 reader.Close()
@@ -720,7 +719,7 @@ Public Class WMS_UPS
             End If
 
         Catch ex As Exception
-            UPS_Process.AddQuery(ex.Message.ToString)
+            UPS_Process.AddQuery(ex.Message)
             Throw
         End Try
     End Sub
@@ -730,13 +729,6 @@ Public Class WMS_UPS
     ''' </summary>
     Sub voidShipment_SOAP()
         UPS_Process.AddQuery("entered the void soap")
-        Dim shiptype As String = ""
-        Try
-            If service = "03" Then
-                shiptype = "UPS Ground"
-            End If
-        Catch ex As Exception
-        End Try
         Try
             Dim soapString As String
             soapString = ""
@@ -779,7 +771,7 @@ Public Class WMS_UPS
             Try
                 soapString = soapString.Replace("&", "&amp;")
             Catch ex As Exception
-                UPS_Process.AddQuery(ex.Message.ToString)
+                UPS_Process.AddQuery(ex.Message)
             End Try
             UPS_Process.AddQuery("aaaaaaaaaaaaaaagya")
             '===================================================
@@ -798,13 +790,12 @@ Public Class WMS_UPS
                 rs.Close()
                 rs.Dispose()
             Catch ex As Exception
-                UPS_Process.AddQuery(ex.Message.ToString)
+                UPS_Process.AddQuery(ex.Message)
             End Try
             Dim HttpWResp As HttpWebResponse = Nothing
             HttpWResp = request.GetResponse()
             If (HttpWResp.StatusCode = HttpStatusCode.OK) Then
                 Dim responseStream As Stream = HttpWResp.GetResponseStream()
-                Dim responseEncoding As System.Text.Encoding = System.Text.Encoding.GetEncoding("utf-8")
                 Dim reader As New System.IO.StreamReader(responseStream)
                 Dim content As String = reader.ReadToEnd()
                 ' The content string has already been read to the end, so closing the response and
@@ -827,8 +818,6 @@ Public Class WMS_UPS
                 Dim doc As New XmlDocument()
                 doc.LoadXml(content)
                 UPS_Process.AddQuery("void resp xml_= " & Regex.Replace(content, "<(Password|AccessToken|RefreshToken)>.*?</\1>", "<$1>****</$1>", RegexOptions.Singleline))
-                Dim labelImageFormat As String = ""
-                Dim tracking_no As String = ""
                 Dim status As String = ""
                 Dim ups_rest_refresh_token As String = ""
                 Dim ups_rest_access_token As String = ""
@@ -914,11 +903,11 @@ Public Class WMS_UPS
                         cn.Close()
                     End Using
                 Catch ex As Exception
-                    UPS_Process.AddQuery(ex.Message.ToString)
+                    UPS_Process.AddQuery(ex.Message)
                 End Try
             End If
         Catch ex As Exception
-            UPS_Process.AddQuery(ex.Message.ToString)
+            UPS_Process.AddQuery(ex.Message)
         End Try
     End Sub
 End Class
